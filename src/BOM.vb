@@ -190,9 +190,9 @@ Public Class BOM
 
     ''' <summary>
     ''' Builds one vehicle list from a config file, one item per entry. MenuCategory is passed
-    ''' ByVal, so the menu built here is reached through the pool and the binding to MenuItem.
+    ''' ByRef, so the menu built here is also the field passed in.
     ''' </summary>
-    Sub ReadVehicles(ByVal File As String, ByVal MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
+    Sub ReadVehicles(ByVal File As String, ByRef MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
         ' Each entry must supply make, gxt, model and price. A price that is not a whole number
         ' makes CInt throw, and nothing here catches it.
         Dim Reader As New Reader(File, Parameters)
@@ -459,7 +459,7 @@ Public Class BOM
     ''' <summary>
     ''' Builds one primary finish list. Each entry needs name, code and type.
     ''' </summary>
-    Sub ReadColorsPrimary(ByVal File As String, ByVal MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
+    Sub ReadColorsPrimary(ByVal File As String, ByRef MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
         Dim Reader As New Reader(File, ParaColors)
 
         If My.Settings.RemoveImg = True Then
@@ -498,7 +498,7 @@ Public Class BOM
     ''' Secondary counterpart of ReadColorsPrimary. It has the same fields but binds under
     ''' SecColorMenu and uses SecColorChangeHandler.
     ''' </summary>
-    Sub ReadColorsSecondary(ByVal File As String, ByVal MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
+    Sub ReadColorsSecondary(ByVal File As String, ByRef MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
         Dim Reader As New Reader(File, ParaColors)
 
         If My.Settings.RemoveImg = True Then

@@ -243,7 +243,7 @@ Public Class GA
     ''' price in SubInteger1 and the display name in SubString2. The select and index-change
     ''' handlers read those three fields.
     ''' </summary>
-    Sub ReadVehicles(ByVal File As String, ByVal MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
+    Sub ReadVehicles(ByVal File As String, ByRef MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
         '// Create Vehicle Menu
         Dim Veh As New Reader(File, Parameters)
         If My.Settings.RemoveImg = True Then
@@ -542,7 +542,7 @@ Public Class GA
     ''' SubInteger1 and the file's "type" in SubString2. PriColorChangeHandler uses the type to
     ''' decide whether pearlescent follows the primary colour.
     ''' </summary>
-    Sub ReadColorsPrimary(ByVal File As String, ByVal MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
+    Sub ReadColorsPrimary(ByVal File As String, ByRef MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
 
         '// Create Color Menu
         Dim Colors As New Reader(File, ParaColors)
@@ -587,7 +587,7 @@ Public Class GA
         AddHandler MenuCategory.OnIndexChange, AddressOf PriColorChangeHandler
     End Sub
 
-    Sub ReadColorsSecondary(ByVal File As String, ByVal MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
+    Sub ReadColorsSecondary(ByVal File As String, ByRef MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
 
         '// Create Color Menu
         Dim Colors As New Reader(File, ParaColors)

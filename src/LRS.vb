@@ -178,7 +178,7 @@ Public Class LRS
     ''' Builds one vehicle category from a cfg file. Each row needs price, make, gxt and model. The
     ''' resulting menu is bound under MenuItem in MainMenu.
     ''' </summary>
-    Sub ReadVehicles(ByVal File As String, ByVal MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
+    Sub ReadVehicles(ByVal File As String, ByRef MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
 
         Dim VehicleReader As New Reader(File, Parameters)
 
@@ -419,7 +419,7 @@ Public Class LRS
     ''' Builds one palette category for the primary colour. Each row gives name, code and type. The
     ''' menu is bound under PriColorMenu.
     ''' </summary>
-    Sub ReadColorsPrimary(ByVal File As String, ByVal MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
+    Sub ReadColorsPrimary(ByVal File As String, ByRef MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
 
         Dim ColorReader As New Reader(File, ParaColors)
 
@@ -457,7 +457,7 @@ Public Class LRS
     ''' Same as ReadColorsPrimary, but the menu is bound under SecColorMenu and changes only the
     ''' secondary colour.
     ''' </summary>
-    Sub ReadColorsSecondary(ByVal File As String, ByVal MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
+    Sub ReadColorsSecondary(ByVal File As String, ByRef MenuCategory As UIMenu, ByVal Subtitle As String, ByVal MenuItem As UIMenuItem)
 
         Dim ColorReader As New Reader(File, ParaColors)
 

@@ -15,8 +15,7 @@ Public Class PDM
     Public Dealer As Dealer
     ''' <summary>
     ''' The menu fields are assigned by the Read methods. ReadVehicles, ReadColorsPrimary and
-    ''' ReadColorsSecondary receive their menu ByVal, so they assign only their parameter, not the
-    ''' field passed in.
+    ''' ReadColorsSecondary receive their menu ByRef, so they assign the field passed in.
     ''' </summary>
     Public MainMenu As UIMenu, ConfirmMenu As UIMenu, CustomiseMenu As UIMenu, ConfirmMenu2 As UIMenu
     Public CompactMenu As UIMenu, CoupeMenu As UIMenu, SedanMenu As UIMenu, SportMenu As UIMenu, ClassicMenu As UIMenu,
@@ -176,7 +175,7 @@ Public Class PDM
     ''' Builds one vehicle category from a config file. Each entry needs make, gxt, model and price
     ''' fields.
     ''' </summary>
-    Public Sub ReadVehicles(File As String, MenuCategory As UIMenu, Subtitle As String, MenuItem As UIMenuItem)
+    Public Sub ReadVehicles(File As String, ByRef MenuCategory As UIMenu, Subtitle As String, MenuItem As UIMenuItem)
         Dim CFGFile As New Reader(File, Parameters)
         If My.Settings.RemoveImg = True Then
             MenuCategory = New UIMenu("", Subtitle)
@@ -383,7 +382,7 @@ Public Class PDM
         ColorMenu.BindMenuToItem(SecColorMenu, ItemSecColor)
     End Sub
 
-    Public Sub ReadColorsPrimary(File As String, MenuCategory As UIMenu, Subtitle As String, MenuItem As UIMenuItem)
+    Public Sub ReadColorsPrimary(File As String, ByRef MenuCategory As UIMenu, Subtitle As String, MenuItem As UIMenuItem)
         ' Palette files need name, code and type fields for each entry. The code is kept in
         ' SubInteger1 and the type in SubString2.
         Dim CFGFile As New Reader(File, ParaColors)
@@ -414,7 +413,7 @@ Public Class PDM
         AddHandler MenuCategory.OnIndexChange, AddressOf PriColorChangeHandler
     End Sub
 
-    Public Sub ReadColorsSecondary(File As String, MenuCategory As UIMenu, Subtitle As String, MenuItem As UIMenuItem)
+    Public Sub ReadColorsSecondary(File As String, ByRef MenuCategory As UIMenu, Subtitle As String, MenuItem As UIMenuItem)
         Dim CFGFile As New Reader(File, ParaColors)
         If My.Settings.RemoveImg = True Then
             MenuCategory = New UIMenu("", Subtitle)
