@@ -96,7 +96,7 @@ Namespace GTA
         Private Sub PrintState()
             Dim p = Game.Player, c = p.Character
             Console.WriteLine("player: " & c.Model.ToString() & " at " & c.Position.ToString() & " heading " & c.Heading & ", money $" & p.Money &
-                              ", wanted " & p.WantedLevel & If(c.IsInVehicle, ", in " & c.CurrentVehicle.ToString(), ", on foot"))
+                              ", wanted " & p.WantedLevel & If(c.IsDead, ", dead", "") & If(c.IsInVehicle, ", in " & c.CurrentVehicle.ToString(), ", on foot"))
             Console.WriteLine("game: mission " & Game.MissionFlag & ", language " & Game.Language.ToString() & ", screen " &
                               If(Game.IsScreenFadedOut, "faded out", "faded in") & ", next keyboard answer """ & Game.NextUserInput & """")
             Console.WriteLine("camera: " & If(World.RenderingCamera Is Nothing, "game camera", "scripted camera at " & World.RenderingCamera.Position.ToString()) & ", scripted cameras " & World.Cameras.Count)
