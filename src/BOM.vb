@@ -710,6 +710,7 @@ Public Class BOM
         If selectedItem.Text = Me.Dealer.VehicleName Then
             sender.Visible = False
             ConfirmMenu.Visible = True
+            Me.Dealer.VehiclePrice = selectedItem.SubInteger1
             Me.Dealer.VehicleName = selectedItem.Text
             Me.Dealer.ShowVehicleName = True
         Else
@@ -893,9 +894,8 @@ Public Class BOM
     Public Sub ItemSelectHandler(ByVal sender As UIMenu, ByVal selectedItem As UIMenuItem, ByVal index As Integer)
         Try
             If selectedItem.Text = Resources.GetLangEntry("BTN_CONFIRM") Then
-                ' Cash must be strictly greater than the price. A player holding exactly the price
-                ' is refused.
-                If PlayerCash > Me.Dealer.VehiclePrice Then
+                ' Cash must cover the price. A player holding exactly the price can buy.
+                If PlayerCash >= Me.Dealer.VehiclePrice Then
                     ' The 1000 ms wait lets the 500 ms fade finish before the scene changes behind
                     ' the black screen.
                     Game.FadeScreenOut(500)
@@ -1162,17 +1162,17 @@ Public Class BOM
                 End If
             End If
 
-            ' Each press flips ChangeCamera between 0 and 1. At 0 the scripted cameras are
-            ' destroyed, and at 1 the showroom camera is recreated.
-            If Game.IsControlJustPressed(0, Control.NextCamera) AndAlso Me.Dealer.ShopDoorDist < 40 AndAlso Me.Dealer.ChangeCamera = 0 AndAlso GamePlayerChar.IsInVehicle = False AndAlso Me.Dealer.TaskScriptStatus = 0 Then
+            ' Each press flips ChangeCamera between 1 and 0. At 1 the scripted cameras are
+            ' destroyed, and at 0 the showroom camera is recreated.
+            If Game.IsControlJustPressed(0, Control.NextCamera) AndAlso Me.Dealer.ShopDoorDist < 40 AndAlso Me.Dealer.ChangeCamera = 1 AndAlso GamePlayerChar.IsInVehicle = False AndAlso Me.Dealer.TaskScriptStatus = 0 Then
                 World.DestroyAllCameras()
                 World.RenderingCamera = Nothing
-                Me.Dealer.ChangeCamera += 1
-            ElseIf Game.IsControlJustPressed(0, Control.NextCamera) AndAlso Me.Dealer.ShopDoorDist < 40 AndAlso Me.Dealer.ChangeCamera = 1 AndAlso GamePlayerChar.IsInVehicle = False AndAlso Me.Dealer.TaskScriptStatus = 0 Then
+                Me.Dealer.ChangeCamera -= 1
+            ElseIf Game.IsControlJustPressed(0, Control.NextCamera) AndAlso Me.Dealer.ShopDoorDist < 40 AndAlso Me.Dealer.ChangeCamera = 0 AndAlso GamePlayerChar.IsInVehicle = False AndAlso Me.Dealer.TaskScriptStatus = 0 Then
                 Me.Dealer.Camera = World.CreateCamera(Me.Dealer.CameraPos, Me.Dealer.CameraRot, Me.Dealer.CameraFOV)
                 World.RenderingCamera = Me.Dealer.Camera
                 Me.Dealer.Camera.Shake(CameraShake.Hand, 0.4F)
-                Me.Dealer.ChangeCamera -= 1
+                Me.Dealer.ChangeCamera += 1
             End If
         Catch ex As Exception
             Logger.Log("Error keypress " & ex.Message & " " & ex.StackTrace)

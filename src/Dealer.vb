@@ -231,9 +231,7 @@ Public Class Dealer
 
     Public ReadOnly Property VehiclePreviewDist() As Single
         Get
-            ' Measures to TestDrivePos, which the constructor never sets, so it stays at its
-            ' default until a caller assigns it.
-            Return GTA.World.GetDistance(GTA.Game.Player.Character.Position, Me.TestDrivePos)
+            Return GTA.World.GetDistance(GTA.Game.Player.Character.Position, Me.VehiclePreviewPos)
         End Get
     End Property
 

@@ -779,6 +779,7 @@ Public Class GA
 
             sender.Visible = False
             ConfirmMenu.Visible = True
+            Dealer.VehiclePrice = selectedItem.SubInteger1
             Dealer.VehicleName = selectedItem.Text
             Dealer.ShowVehicleName = True
             Exit Sub
@@ -958,9 +959,8 @@ Public Class GA
     Public Sub ItemSelectHandler(sender As UIMenu, selectedItem As UIMenuItem, index As Integer)
         Try
             If selectedItem.Text = GetLangEntry("BTN_CONFIRM") Then
-                ' Cash must be strictly greater than the price; having exactly the price is
-                ' treated as too little.
-                If AAA.PlayerCash > Dealer.VehiclePrice Then
+                ' Cash must cover the price; having exactly the price is enough.
+                If AAA.PlayerCash >= Dealer.VehiclePrice Then
                     ' Waiting 1000 ms after a 500 ms fade makes sure the screen is black before
                     ' the camera and the boat change.
                     Game.FadeScreenOut(500)
@@ -1219,15 +1219,15 @@ Public Class GA
 
             ' Only one branch fires per press because ChangeCamera is tested for 0 in one branch
             ' and 1 in the other.
-            If Game.IsControlJustPressed(0, Control.NextCamera) AndAlso Dealer.VehiclePreviewDist < 40 AndAlso Dealer.ChangeCamera = 0 AndAlso Not GamePlayerChar.IsInVehicle AndAlso Dealer.TaskScriptStatus = 0 Then
+            If Game.IsControlJustPressed(0, Control.NextCamera) AndAlso Dealer.VehiclePreviewDist < 40 AndAlso Dealer.ChangeCamera = 1 AndAlso Not GamePlayerChar.IsInVehicle AndAlso Dealer.TaskScriptStatus = 0 Then
                 World.DestroyAllCameras()
                 World.RenderingCamera = Nothing
-                Dealer.ChangeCamera += 1
-            ElseIf Game.IsControlJustPressed(0, Control.NextCamera) AndAlso Dealer.VehiclePreviewDist < 40 AndAlso Dealer.ChangeCamera = 1 AndAlso Not GamePlayerChar.IsInVehicle AndAlso Dealer.TaskScriptStatus = 0 Then
+                Dealer.ChangeCamera -= 1
+            ElseIf Game.IsControlJustPressed(0, Control.NextCamera) AndAlso Dealer.VehiclePreviewDist < 40 AndAlso Dealer.ChangeCamera = 0 AndAlso Not GamePlayerChar.IsInVehicle AndAlso Dealer.TaskScriptStatus = 0 Then
                 Dealer.Camera = World.CreateCamera(Dealer.CameraPos, Dealer.CameraRot, Dealer.CameraFOV)
                 World.RenderingCamera = Dealer.Camera
                 Dealer.Camera.Shake(CameraShake.Hand, 0.4)
-                Dealer.ChangeCamera -= 1
+                Dealer.ChangeCamera += 1
             End If
         Catch ex As Exception
             Logger.Log("Error keypress " & ex.Message & " " & ex.StackTrace)

@@ -650,6 +650,7 @@ Public Class LRS
         If selectedItem.Text = Dealer.VehicleName Then
             sender.Visible = False
             ConfirmMenu.Visible = True
+            Dealer.VehiclePrice = selectedItem.SubInteger1
             Dealer.VehicleName = selectedItem.Text
             Dealer.ShowVehicleName = True
         Else
@@ -830,10 +831,10 @@ Public Class LRS
             ' stay distinct.
             If selectedItem.Text = GetLangEntry("BTN_CONFIRM") Then
 
-                ' Cash must be strictly greater than the price, so a player holding exactly the
-                ' price is refused. For example, 50,000 in cash against a 50,000 vehicle falls
-                ' through to the insufficient-funds notice.
-                If PlayerCash > Dealer.VehiclePrice Then
+                ' Cash must cover the price, so a player holding exactly the price can buy. For
+                ' example, 49,999 in cash against a 50,000 vehicle falls through to the
+                ' insufficient-funds notice.
+                If PlayerCash >= Dealer.VehiclePrice Then
 
                     Game.FadeScreenOut(500)
                     Script.Wait(1000)
@@ -1156,18 +1157,18 @@ Public Class LRS
 
             ' ChangeCamera 1 means the shop camera is rendering and 0 means the gameplay camera
             ' is. NextCamera toggles between the two.
-            If Game.IsControlJustPressed(0, Control.NextCamera) AndAlso Dealer.ShopDoorDist < 40 AndAlso Dealer.ChangeCamera = 0 AndAlso Not GamePlayerChar.IsInVehicle AndAlso Dealer.TaskScriptStatus = 0 Then
+            If Game.IsControlJustPressed(0, Control.NextCamera) AndAlso Dealer.ShopDoorDist < 40 AndAlso Dealer.ChangeCamera = 1 AndAlso Not GamePlayerChar.IsInVehicle AndAlso Dealer.TaskScriptStatus = 0 Then
 
                 World.DestroyAllCameras()
                 World.RenderingCamera = Nothing
-                Dealer.ChangeCamera += 1
+                Dealer.ChangeCamera -= 1
 
-            ElseIf Game.IsControlJustPressed(0, Control.NextCamera) AndAlso Dealer.ShopDoorDist < 40 AndAlso Dealer.ChangeCamera = 1 AndAlso Not GamePlayerChar.IsInVehicle AndAlso Dealer.TaskScriptStatus = 0 Then
+            ElseIf Game.IsControlJustPressed(0, Control.NextCamera) AndAlso Dealer.ShopDoorDist < 40 AndAlso Dealer.ChangeCamera = 0 AndAlso Not GamePlayerChar.IsInVehicle AndAlso Dealer.TaskScriptStatus = 0 Then
 
                 Dealer.Camera = World.CreateCamera(Dealer.CameraPos, Dealer.CameraRot, Dealer.CameraFOV)
                 World.RenderingCamera = Dealer.Camera
                 Dealer.Camera.Shake(CameraShake.Hand, 0.4F)
-                Dealer.ChangeCamera -= 1
+                Dealer.ChangeCamera += 1
 
             End If
 

@@ -592,6 +592,7 @@ Public Class PDM
         If selectedItem.Text = Dealer.VehicleName Then
             sender.Visible = False
             ConfirmMenu.Visible = True
+            Dealer.VehiclePrice = selectedItem.SubInteger1
             Dealer.VehicleName = selectedItem.Text
             Dealer.ShowVehicleName = True
         Else
@@ -766,9 +767,9 @@ Public Class PDM
     Public Sub ItemSelectHandler(sender As UIMenu, selectedItem As UIMenuItem, index As Integer)
         Try
             If selectedItem.Text = Resources.GetLangEntry("BTN_CONFIRM") Then
-                ' The purchase needs strictly more cash than the price. With 50,000 in cash, a
-                ' 50,000 car is refused, while 50,001 buys it and leaves 1.
-                If PlayerCash > Dealer.VehiclePrice Then
+                ' The purchase needs at least the price in cash. With 49,999 in cash, a 50,000
+                ' car is refused, while 50,000 buys it and leaves 0.
+                If PlayerCash >= Dealer.VehiclePrice Then
                     Game.FadeScreenOut(500)
                     Script.Wait(1000)
                     ' The new balance is computed from PlayerCash as read at the check above.
@@ -1031,15 +1032,15 @@ Public Class PDM
                 End If
             End If
 
-            If Game.IsControlJustPressed(0, GTA.Control.NextCamera) AndAlso Dealer.ShopDoorDist < 40 AndAlso Dealer.ChangeCamera = 0 AndAlso Not GamePlayerChar.IsInVehicle AndAlso Dealer.TaskScriptStatus = 0 Then
+            If Game.IsControlJustPressed(0, GTA.Control.NextCamera) AndAlso Dealer.ShopDoorDist < 40 AndAlso Dealer.ChangeCamera = 1 AndAlso Not GamePlayerChar.IsInVehicle AndAlso Dealer.TaskScriptStatus = 0 Then
                 World.DestroyAllCameras()
                 World.RenderingCamera = Nothing
-                Dealer.ChangeCamera += 1
-            ElseIf Game.IsControlJustPressed(0, GTA.Control.NextCamera) AndAlso Dealer.ShopDoorDist < 40 AndAlso Dealer.ChangeCamera = 1 AndAlso Not GamePlayerChar.IsInVehicle AndAlso Dealer.TaskScriptStatus = 0 Then
+                Dealer.ChangeCamera -= 1
+            ElseIf Game.IsControlJustPressed(0, GTA.Control.NextCamera) AndAlso Dealer.ShopDoorDist < 40 AndAlso Dealer.ChangeCamera = 0 AndAlso Not GamePlayerChar.IsInVehicle AndAlso Dealer.TaskScriptStatus = 0 Then
                 Dealer.Camera = World.CreateCamera(Dealer.CameraPos, Dealer.CameraRot, Dealer.CameraFOV)
                 World.RenderingCamera = Dealer.Camera
                 Dealer.Camera.Shake(CameraShake.Hand, 0.4)
-                Dealer.ChangeCamera -= 1
+                Dealer.ChangeCamera += 1
             End If
         Catch ex As Exception
             logger.Log("Error keypress " & ex.Message & " " & ex.StackTrace)

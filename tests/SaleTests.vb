@@ -55,10 +55,10 @@ Public Class SaleTests
         Dim shop = Load(New LRS)
         OpenPurchaseOrder(shop)
         Dim car = shop.Dealer.VehiclePreview
-        GamePlayer.Money = shop.Dealer.VehiclePrice + 1
+        GamePlayer.Money = shop.Dealer.VehiclePrice
         Tick(GTA.Control.FrontendUp)
         Tick(GTA.Control.FrontendAccept)
-        Assert.Equal(1, GamePlayer.Money)
+        Assert.Equal(0, GamePlayer.Money)
         Assert.Same(car, GamePlayerChar.CurrentVehicle)
         Assert.Equal(shop.Dealer.TestDrivePos, car.Position)
         Assert.Equal(VehicleLockStatus.Unlocked, car.LockStatus)
@@ -70,19 +70,33 @@ Public Class SaleTests
     End Sub
 
     <Fact>
-    Public Sub WithoutMoreCashThanThePriceTheCharactersBankRefuses()
+    Public Sub WithLessCashThanThePriceTheCharactersBankRefuses()
         NewGame()
         Dim shop = Load(New BOM)
         OpenPurchaseOrder(shop)
         Tick(GTA.Control.FrontendUp)
-        GamePlayer.Money = shop.Dealer.VehiclePrice
+        GamePlayer.Money = shop.Dealer.VehiclePrice - 1
         For Each character In {"player_zero", "player_one", "player_two", "a_m_y_hipster_01"}.Zip({"CHAR_BANK_MAZE", "CHAR_BANK_FLEECA", "CHAR_BANK_BOL", "CHAR_BANK_MAZE"}, Function(c, b) {c, b})
             GamePlayerChar.Model = New Model(character(0))
             Tick(GTA.Control.FrontendAccept)
             Assert.True(Called(GTA.Native.Hash._SET_NOTIFICATION_MESSAGE, character(1)))
         Next
-        Assert.Equal(shop.Dealer.VehiclePrice, GamePlayer.Money)
+        Assert.Equal(shop.Dealer.VehiclePrice - 1, GamePlayer.Money)
         Assert.False(GamePlayerChar.IsInVehicle)
+    End Sub
+
+    <Fact>
+    Public Sub TheRestoredVehicleSelectedWithoutScrollingIsSoldAtItsPrice()
+        NewGame()
+        Dim shop = Load(New BOM)
+        Enter(shop)
+        Tick(GTA.Control.FrontendAccept)
+        Tick(GTA.Control.FrontendAccept)
+        GamePlayer.Money = 36000
+        Tick(GTA.Control.FrontendUp)
+        Tick(GTA.Control.FrontendAccept)
+        Assert.Equal(0, GamePlayer.Money)
+        Assert.True(GamePlayerChar.IsInVehicle)
     End Sub
 
     <Fact>

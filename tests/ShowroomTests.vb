@@ -76,11 +76,15 @@ Public Class ShowroomTests
         Tick(GTA.Control.VehicleRoof)
         Assert.Equal(VehicleRoofState.Closed, car.RoofState)
         Tick(GTA.Control.NextCamera)
-        Assert.NotNull(World.RenderingCamera)
-        Tick(GTA.Control.NextCamera)
         Assert.Null(World.RenderingCamera)
         Tick(GTA.Control.NextCamera)
         Assert.Equal(shop.Dealer.CameraPos, World.RenderingCamera.Position)
+        ' Every shop enters on its showroom camera: the first press switches to the game camera.
+        For Each other As Script In New Script() {New GA, New LRS, New PDM}
+            Enter(Load(other))
+            Tick(GTA.Control.NextCamera)
+            Assert.Null(World.RenderingCamera)
+        Next
     End Sub
 
     <Fact>
@@ -157,6 +161,11 @@ Public Class ShowroomTests
         Tick(GTA.Control.FrontendAccept)
         Assert.Equal("DEALER 1", car.NumberPlate)
         Assert.Equal(shop.Dealer.CameraPos, World.RenderingCamera.Position)
+        ' After a switch to the game camera, the plate keeps that view.
+        Tick(GTA.Control.NextCamera)
+        Assert.Null(World.RenderingCamera)
+        Tick(GTA.Control.FrontendAccept)
+        Assert.Null(World.RenderingCamera)
     End Sub
 
     <Fact>
