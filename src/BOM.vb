@@ -1036,7 +1036,7 @@ Public Class BOM
             If GamePlayerChar.IsInVehicle = False AndAlso GamePlayerChar.IsDead = False AndAlso Me.Dealer.ShopDoorDist < 3.0 AndAlso GamePlayer.WantedLevel = 0 AndAlso Me.Dealer.TaskScriptStatus = -1 Then
                 Resources.DisplayHelpTextThisFrame(Resources.GetLangEntry("HELP_ENTER_SHOP") & Resources.GetLangEntry("BENNYS_ORIGINAL_MOTORWORKS") & ".")
             ElseIf GamePlayerChar.IsInVehicle = False AndAlso GamePlayerChar.IsDead = False AndAlso Me.Dealer.ShopDoorDist < 3.0 AndAlso GamePlayer.WantedLevel >= 1 Then
-                Native.Function.Call(CType(&H960C9FF8F616E41CUL, Hash), "LOSE_WANTED", 0)
+                Native.Function.Call(Hash.DISPLAY_HELP_TEXT_THIS_FRAME, "LOSE_WANTED", 0)
             End If
 
             ' Ends a test drive once the player leaves the car, or if the car is taken more than

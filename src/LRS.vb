@@ -997,7 +997,7 @@ Public Class LRS
             If GamePlayerChar.IsInVehicle = False AndAlso GamePlayerChar.IsDead = False AndAlso Dealer.ShopDoorDist < 3 AndAlso GamePlayer.WantedLevel = 0 AndAlso Dealer.TaskScriptStatus = -1 Then
                 DisplayHelpTextThisFrame(GetLangEntry("HELP_ENTER_SHOP") & GetLangEntry("LARRYS_RV_SALES") & ".")
             ElseIf GamePlayerChar.IsInVehicle = False AndAlso GamePlayerChar.IsDead = False AndAlso Dealer.ShopDoorDist < 3 AndAlso GamePlayer.WantedLevel >= 1 Then
-                Native.Function.Call(Hash._DISPLAY_HELP_TEXT_THIS_FRAME, "LOSE_WANTED", 0)
+                Native.Function.Call(Hash.DISPLAY_HELP_TEXT_THIS_FRAME, "LOSE_WANTED", 0)
             End If
 
             ' Test drive counter: selecting Test Drive adds one, the Else branch below adds one
