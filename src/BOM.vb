@@ -334,9 +334,9 @@ Public Class BOM
         CPriColorMenu.AddInstructionalButton(BtnChangeCam)
 
         For C As Integer = 0 To Reader.Count - 1
-            Dim VehicleItem As New UIMenuItem(Reader(C).Item("name"))
-            CPriColorMenu.AddItem(VehicleItem)
-            With VehicleItem
+            Dim ColorItem As New UIMenuItem(Reader(C).Item("name"))
+            CPriColorMenu.AddItem(ColorItem)
+            With ColorItem
                 ' The three channels are spread across the item's spare fields. Red goes to
                 ' SubInteger1, green to SubString2 and blue to SubString1. CPriColorChangeHandler
                 ' reads them back in that order.
@@ -376,9 +376,9 @@ Public Class BOM
         CSecColorMenu.AddInstructionalButton(BtnChangeCam)
 
         For C As Integer = 0 To Reader.Count - 1
-            Dim VehicleItem As New UIMenuItem(Reader(C).Item("name"))
-            CSecColorMenu.AddItem(VehicleItem)
-            With VehicleItem
+            Dim ColorItem As New UIMenuItem(Reader(C).Item("name"))
+            CSecColorMenu.AddItem(ColorItem)
+            With ColorItem
                 .SubInteger1 = CInt(Reader(C).Item("red"))
                 .SubString2 = Reader(C).Item("green")
                 .SubString1 = Reader(C).Item("blue")
@@ -478,9 +478,9 @@ Public Class BOM
         MenuCategory.AddInstructionalButton(BtnChangeCam)
 
         For C As Integer = 0 To Reader.Count - 1
-            Dim VehicleItem As New UIMenuItem(Reader(C).Item("name"))
-            MenuCategory.AddItem(VehicleItem)
-            With VehicleItem
+            Dim ColorItem As New UIMenuItem(Reader(C).Item("name"))
+            MenuCategory.AddItem(ColorItem)
+            With ColorItem
                 ' SubInteger1 holds the paint code, cast straight to VehicleColor. SubString2
                 ' holds the type, and "1" makes the pearlescent colour follow the primary.
                 .SubInteger1 = CInt(Reader(C).Item("code"))
@@ -517,9 +517,9 @@ Public Class BOM
         MenuCategory.AddInstructionalButton(BtnChangeCam)
 
         For C As Integer = 0 To Reader.Count - 1
-            Dim VehicleItem As New UIMenuItem(Reader(C).Item("name"))
-            MenuCategory.AddItem(VehicleItem)
-            With VehicleItem
+            Dim ColorItem As New UIMenuItem(Reader(C).Item("name"))
+            MenuCategory.AddItem(ColorItem)
+            With ColorItem
                 .SubInteger1 = CInt(Reader(C).Item("code"))
                 .SubString2 = Reader(C).Item("type")
             End With
@@ -553,9 +553,9 @@ Public Class BOM
         PeaColorMenu.AddInstructionalButton(BtnChangeCam)
 
         For C As Integer = 0 To Reader.Count - 1
-            Dim VehicleItem As New UIMenuItem(Reader(C).Item("name"))
-            PeaColorMenu.AddItem(VehicleItem)
-            With VehicleItem
+            Dim ColorItem As New UIMenuItem(Reader(C).Item("name"))
+            PeaColorMenu.AddItem(ColorItem)
+            With ColorItem
                 .SubInteger1 = CInt(Reader(C).Item("code"))
                 .SubString2 = Reader(C).Item("type")
             End With
@@ -591,9 +591,9 @@ Public Class BOM
         PlateMenu.AddInstructionalButton(BtnChangeCam)
 
         For C As Integer = 0 To Reader.Count - 1
-            Dim VehicleItem As New UIMenuItem(Reader(C).Item("name"))
-            PlateMenu.AddItem(VehicleItem)
-            With VehicleItem
+            Dim PlateItem As New UIMenuItem(Reader(C).Item("name"))
+            PlateMenu.AddItem(PlateItem)
+            With PlateItem
                 .SubString2 = Reader(C).Item("name")
                 .SubInteger1 = CInt(Reader(C).Item("index"))
             End With

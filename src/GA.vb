@@ -564,10 +564,10 @@ Public Class GA
 
         '// AddColor Menu Items
         For i As Integer = 0 To Colors.Count - 1
-            Dim Color As New UIMenuItem(Colors(i)("name"))
-            MenuCategory.AddItem(Color)
+            Dim ColorItem As New UIMenuItem(Colors(i)("name"))
+            MenuCategory.AddItem(ColorItem)
 
-            With Color
+            With ColorItem
                 ' "type" is compared as the string "1", so the file value must match that text
                 ' exactly.
                 .SubInteger1 = Colors(i)("code") : .SubString2 = Colors(i)("type")
@@ -609,10 +609,10 @@ Public Class GA
 
         '// AddColor Menu Items
         For i As Integer = 0 To Colors.Count - 1
-            Dim Color As New UIMenuItem(Colors(i)("name"))
-            MenuCategory.AddItem(Color)
+            Dim ColorItem As New UIMenuItem(Colors(i)("name"))
+            MenuCategory.AddItem(ColorItem)
 
-            With Color
+            With ColorItem
                 .SubInteger1 = Colors(i)("code") : .SubString2 = Colors(i)("type")
             End With
         Next
@@ -653,10 +653,10 @@ Public Class GA
 
         '// AddColor Menu Items
         For i As Integer = 0 To Colors.Count - 1
-            Dim Color As New UIMenuItem(Colors(i)("name"))
-            PeaColorMenu.AddItem(Color)
+            Dim ColorItem As New UIMenuItem(Colors(i)("name"))
+            PeaColorMenu.AddItem(ColorItem)
 
-            With Color
+            With ColorItem
                 .SubInteger1 = Colors(i)("code") : .SubString2 = Colors(i)("type")
             End With
         Next

@@ -59,8 +59,7 @@ Public Class PDM
         ItemPlate As New UIMenuItem(Resources.GetLangEntry("BTN_PLATE_STYLE"), Resources.GetLangEntry("BTN_COLOR_DESC"))
 
     ''' <summary>
-    ''' Config paths are built from the game's startup folder. ItemSelectHandler declares a local
-    ''' Plate string that hides the Plate path there.
+    ''' Config paths are built from the game's startup folder.
     ''' </summary>
     Public CompactFile As String = Application.StartupPath + "\scripts\CarDealership\Vehicles\PremiumDeluxeMotorsport\compact.cfg",
         CoupeFile As String = Application.StartupPath + "\scripts\CarDealership\Vehicles\PremiumDeluxeMotorsport\coupe.cfg",
@@ -605,11 +604,11 @@ Public Class PDM
                 Dealer.VehiclePreview.Delete()
                 Dealer.VehiclePreview = Resources.CreateVehicle(selectedItem.SubString1, Dealer.VehiclePreviewPos, 6.122209F)
             End If
-            Dim Column As New Random
+            Dim Rand As New Random
             ' Random.Next's upper bound is exclusive, so each paint index is picked from 0 to 159.
-            Dealer.VehiclePreview.PrimaryColor = Column.Next(0, 160)
-            Dealer.VehiclePreview.SecondaryColor = Column.Next(0, 160)
-            Dealer.VehiclePreview.PearlescentColor = Column.Next(0, 160)
+            Dealer.VehiclePreview.PrimaryColor = Rand.Next(0, 160)
+            Dealer.VehiclePreview.SecondaryColor = Rand.Next(0, 160)
+            Dealer.VehiclePreview.PearlescentColor = Rand.Next(0, 160)
             Dealer.VehicleName = sender.MenuItems(index).Text
             Dealer.ShowVehicleName = True
             ' The spawn heading is overridden by the current turntable angle, so a newly picked
@@ -641,15 +640,15 @@ Public Class PDM
                 Dealer.VehiclePreview.Delete()
                 Dealer.VehiclePreview = Resources.CreateVehicle(sender.MenuItems(index).SubString1, Dealer.VehiclePreviewPos, 6.122209F)
             End If
-            Dim Column As New Random
+            Dim Rand As New Random
             ' Here primary and secondary share one random index, so the car starts in a single
             ' body colour.
-            Dim ColourVeh As Integer = Column.Next(0, 160)
+            Dim ColourVeh As Integer = Rand.Next(0, 160)
             Dealer.VehiclePreview.PrimaryColor = ColourVeh
             Dealer.VehiclePreview.SecondaryColor = ColourVeh
-            Dealer.VehiclePreview.PearlescentColor = Column.Next(0, 160)
-            Dealer.VehiclePreview.TrimColor = Column.Next(0, 160)
-            Dealer.VehiclePreview.DashboardColor = Column.Next(0, 160)
+            Dealer.VehiclePreview.PearlescentColor = Rand.Next(0, 160)
+            Dealer.VehiclePreview.TrimColor = Rand.Next(0, 160)
+            Dealer.VehiclePreview.DashboardColor = Rand.Next(0, 160)
             Dealer.VehicleName = sender.MenuItems(index).Text
             Dealer.ShowVehicleName = True
             Dealer.VehiclePreview.Rotation = New Vector3(0, 0, Radius)
@@ -851,10 +850,10 @@ Public Class PDM
             ElseIf selectedItem.Text = Resources.GetLangEntry("BTN_PLATE_NUMBER_NAME") Then
                 ' Input is capped at 9 characters and starts from the current plate. An empty
                 ' result leaves the plate as it was.
-                Dim Plate As String = Game.GetUserInput(Dealer.VehiclePreview.NumberPlate, 9)
-                If Plate = "" Then
+                Dim PlateText As String = Game.GetUserInput(Dealer.VehiclePreview.NumberPlate, 9)
+                If PlateText = "" Then
                 Else
-                    Dealer.VehiclePreview.NumberPlate = Plate
+                    Dealer.VehiclePreview.NumberPlate = PlateText
                     ' After the keyboard closes, the view is set again to match ChangeCamera: 0
                     ' leaves the gameplay camera, 1 rebuilds the shop camera with its hand shake.
                     If Dealer.ChangeCamera = 0 Then
