@@ -53,7 +53,7 @@ Public Class BOM
     Public ItemStock As New UIMenuItem(Resources.GetLangEntry("BTN_STOCK"))
     Public ItemCustom As New UIMenuItem(Resources.GetLangEntry("BTN_BCUSTOM"))
     Public ItemCustomize As New UIMenuItem(Resources.GetLangEntry("BTN_CUSTOMIZE"))
-    Public ItenConfirm As New UIMenuItem(Resources.GetLangEntry("BTN_CONFIRM"))
+    Public ItemConfirm As New UIMenuItem(Resources.GetLangEntry("BTN_CONFIRM"))
 
     ''' <summary>
     ''' Every colour button exists twice, once with a "2" suffix. Each copy is bound to a different
@@ -630,7 +630,7 @@ Public Class BOM
 
         ConfirmMenu.AddItem(ItemCustomize)
         ConfirmMenu.AddItem(New UIMenuItem(Resources.GetLangEntry("BTN_TEST_DRIVE")))
-        ' A fresh item is added here rather than ItenConfirm. ItemSelectHandler matches on the
+        ' A fresh item is added here rather than ItemConfirm. ItemSelectHandler matches on the
         ' BTN_CONFIRM text either way.
         ConfirmMenu.AddItem(New UIMenuItem(Resources.GetLangEntry("BTN_CONFIRM")))
         ConfirmMenu.RefreshIndex()

@@ -97,7 +97,7 @@ Public Class GA
     '// Declare Menu Items
     Public ItemBoat As New UIMenuItem(GetLangEntry("VC_BOAT"))
     Public ItemCustomize As New UIMenuItem(GetLangEntry("BTN_CUSTOMIZE"))
-    Public ItenConfirm As New UIMenuItem(GetLangEntry("BTN_CONFIRM"))
+    Public ItemConfirm As New UIMenuItem(GetLangEntry("BTN_CONFIRM"))
 
     Public ItemColor As New UIMenuItem(GetLangEntry("BTN_COLOR_NAME"), GetLangEntry("BTN_COLOR_DESC"))
     Public ItemClassicColor As New UIMenuItem(GetLangEntry("BTN_CLASSIC_COLOR"), GetLangEntry("BTN_COLOR_DESC"))

@@ -52,7 +52,7 @@ Public Class LRS
     Public ItemVan As New UIMenuItem(GetLangEntry("VC_VAN"))
     Public ItemOffRoad As New UIMenuItem(GetLangEntry("VC_OFF_ROAD"))
     Public ItemCustomize As New UIMenuItem(GetLangEntry("BTN_CUSTOMIZE"))
-    Public ItenConfirm As New UIMenuItem(GetLangEntry("BTN_CONFIRM"))
+    Public ItemConfirm As New UIMenuItem(GetLangEntry("BTN_CONFIRM"))
 
     'Color Category Menu
     Public ItemColor As UIMenuItem = New UIMenuItem(GetLangEntry("BTN_COLOR_NAME"), GetLangEntry("BTN_COLOR_DESC"))

@@ -37,7 +37,7 @@ Public Class PDM
         ItemMuscle As New UIMenuItem(Resources.GetLangEntry("VC_MUSCLE")),
         ItemSUV As New UIMenuItem(Resources.GetLangEntry("VC_SUV")),
         ItemCustomize As New UIMenuItem(Resources.GetLangEntry("BTN_CUSTOMIZE")),
-        ItenConfirm As New UIMenuItem(Resources.GetLangEntry("BTN_CONFIRM")),
+        ItemConfirm As New UIMenuItem(Resources.GetLangEntry("BTN_CONFIRM")),
         ItemColor As New UIMenuItem(Resources.GetLangEntry("BTN_COLOR_NAME"), Resources.GetLangEntry("BTN_COLOR_DESC")),
         ItemClassicColor As New UIMenuItem(Resources.GetLangEntry("BTN_CLASSIC_COLOR"), Resources.GetLangEntry("BTN_COLOR_DESC")),
         ItemClassicColor2 As New UIMenuItem(Resources.GetLangEntry("BTN_CLASSIC_COLOR"), Resources.GetLangEntry("BTN_COLOR_DESC")),
