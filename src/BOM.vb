@@ -481,7 +481,7 @@ Public Class BOM
             Dim ColorItem As New UIMenuItem(Reader(C).Item("name"))
             MenuCategory.AddItem(ColorItem)
             With ColorItem
-                ' SubInteger1 holds the paint code, cast straight to VehicleColor. SubString2
+                ' SubInteger1 holds the paint code, used as the VehicleColor. SubString2
                 ' holds the type, and "1" makes the pearlescent colour follow the primary.
                 .SubInteger1 = CInt(Reader(C).Item("code"))
                 .SubString2 = Reader(C).Item("type")
@@ -728,9 +728,9 @@ Public Class BOM
             Dim Rand As New Random
 
             ' Random.Next(0, 160) gives paint codes 0 to 159.
-            Me.Dealer.VehiclePreview.PrimaryColor = DirectCast(Rand.Next(0, 160), VehicleColor)
-            Me.Dealer.VehiclePreview.SecondaryColor = DirectCast(Rand.Next(0, 160), VehicleColor)
-            Me.Dealer.VehiclePreview.PearlescentColor = DirectCast(Rand.Next(0, 160), VehicleColor)
+            Me.Dealer.VehiclePreview.PrimaryColor = Rand.Next(0, 160)
+            Me.Dealer.VehiclePreview.SecondaryColor = Rand.Next(0, 160)
+            Me.Dealer.VehiclePreview.PearlescentColor = Rand.Next(0, 160)
             Me.Dealer.VehicleName = sender.MenuItems(index).Text
             Me.Dealer.ShowVehicleName = True
             Me.Dealer.VehiclePreview.Rotation = New Vector3(0.0, 0.0, Radius)
@@ -768,11 +768,11 @@ Public Class BOM
             ' dashboard each get their own.
             Dim RandInt As Integer = Rand.Next(0, 160)
 
-            Me.Dealer.VehiclePreview.PrimaryColor = DirectCast(RandInt, VehicleColor)
-            Me.Dealer.VehiclePreview.SecondaryColor = DirectCast(RandInt, VehicleColor)
-            Me.Dealer.VehiclePreview.PearlescentColor = DirectCast(Rand.Next(0, 160), VehicleColor)
-            Me.Dealer.VehiclePreview.TrimColor = DirectCast(Rand.Next(0, 160), VehicleColor)
-            Me.Dealer.VehiclePreview.DashboardColor = DirectCast(Rand.Next(0, 160), VehicleColor)
+            Me.Dealer.VehiclePreview.PrimaryColor = RandInt
+            Me.Dealer.VehiclePreview.SecondaryColor = RandInt
+            Me.Dealer.VehiclePreview.PearlescentColor = Rand.Next(0, 160)
+            Me.Dealer.VehiclePreview.TrimColor = Rand.Next(0, 160)
+            Me.Dealer.VehiclePreview.DashboardColor = Rand.Next(0, 160)
             Me.Dealer.VehicleName = sender.MenuItems(index).Text
             Me.Dealer.ShowVehicleName = True
             Me.Dealer.VehiclePreview.Rotation = New Vector3(0.0, 0.0, Radius)
@@ -812,10 +812,10 @@ Public Class BOM
             ' Type "1" entries also set the pearlescent colour to the same code. Any other type
             ' changes the primary only.
             If sender.MenuItems.Item(index).SubString2 = "1" Then
-                Me.Dealer.VehiclePreview.PrimaryColor = DirectCast(sender.MenuItems.Item(index).SubInteger1, VehicleColor)
-                Me.Dealer.VehiclePreview.PearlescentColor = DirectCast(sender.MenuItems.Item(index).SubInteger1, VehicleColor)
+                Me.Dealer.VehiclePreview.PrimaryColor = sender.MenuItems.Item(index).SubInteger1
+                Me.Dealer.VehiclePreview.PearlescentColor = sender.MenuItems.Item(index).SubInteger1
             Else
-                Me.Dealer.VehiclePreview.PrimaryColor = DirectCast(sender.MenuItems.Item(index).SubInteger1, VehicleColor)
+                Me.Dealer.VehiclePreview.PrimaryColor = sender.MenuItems.Item(index).SubInteger1
             End If
         Catch ex As Exception
             Logger.Log(ex.Message & " " & ex.StackTrace)
@@ -833,7 +833,7 @@ Public Class BOM
                 Native.Function.Call(Hash.CLEAR_VEHICLE_CUSTOM_SECONDARY_COLOUR, Me.Dealer.VehiclePreview)
             End If
 
-            Me.Dealer.VehiclePreview.SecondaryColor = DirectCast(sender.MenuItems.Item(index).SubInteger1, VehicleColor)
+            Me.Dealer.VehiclePreview.SecondaryColor = sender.MenuItems.Item(index).SubInteger1
         Catch ex As Exception
             Logger.Log(ex.Message & " " & ex.StackTrace)
         End Try
@@ -841,7 +841,7 @@ Public Class BOM
 
     Public Sub PeaColorChangeHandler(ByVal sender As UIMenu, ByVal index As Integer)
         Try
-            Me.Dealer.VehiclePreview.PearlescentColor = DirectCast(sender.MenuItems.Item(index).SubInteger1, VehicleColor)
+            Me.Dealer.VehiclePreview.PearlescentColor = sender.MenuItems.Item(index).SubInteger1
         Catch ex As Exception
             Logger.Log(ex.Message & " " & ex.StackTrace)
         End Try

@@ -119,15 +119,15 @@ Public Class GA
     Public ItemPeaColor As New UIMenuItem(GetLangEntry("BTN_PEARLESCENT_COLOR"), GetLangEntry("BTN_COLOR_DESC"))
 
 
-    Public BoatFile As String = System.Windows.Forms.Application.StartupPath & ("\scripts\CarDealership\Vehicles\GetAweigh\boat.cfg")
-    Public CustomColour As String = System.Windows.Forms.Application.StartupPath & ("\scripts\CarDealership\Customization\custom_color.cfg")
-    Public ClassicColor As String = System.Windows.Forms.Application.StartupPath & ("\scripts\CarDealership\Customization\classic_color.cfg")
-    Public MetallicColor As String = System.Windows.Forms.Application.StartupPath & ("\scripts\CarDealership\Customization\metallic_color.cfg")
-    Public PearlColor As String = System.Windows.Forms.Application.StartupPath & ("\scripts\CarDealership\Customization\pearl_color.cfg")
-    Public MetalColor As String = System.Windows.Forms.Application.StartupPath & ("\scripts\CarDealership\Customization\metal_color.cfg")
-    Public MatteColor As String = System.Windows.Forms.Application.StartupPath & ("\scripts\CarDealership\Customization\matte_color.cfg")
-    Public ChromeColor As String = System.Windows.Forms.Application.StartupPath & ("\scripts\CarDealership\Customization\chrome_color.cfg")
-    Public PearlescentColor As String = System.Windows.Forms.Application.StartupPath & ("\scripts\CarDealership\Customization\pearlescent_color.cfg")
+    Public BoatFile As String = System.Windows.Forms.Application.StartupPath & "\scripts\CarDealership\Vehicles\GetAweigh\boat.cfg"
+    Public CustomColour As String = System.Windows.Forms.Application.StartupPath & "\scripts\CarDealership\Customization\custom_color.cfg"
+    Public ClassicColor As String = System.Windows.Forms.Application.StartupPath & "\scripts\CarDealership\Customization\classic_color.cfg"
+    Public MetallicColor As String = System.Windows.Forms.Application.StartupPath & "\scripts\CarDealership\Customization\metallic_color.cfg"
+    Public PearlColor As String = System.Windows.Forms.Application.StartupPath & "\scripts\CarDealership\Customization\pearl_color.cfg"
+    Public MetalColor As String = System.Windows.Forms.Application.StartupPath & "\scripts\CarDealership\Customization\metal_color.cfg"
+    Public MatteColor As String = System.Windows.Forms.Application.StartupPath & "\scripts\CarDealership\Customization\matte_color.cfg"
+    Public ChromeColor As String = System.Windows.Forms.Application.StartupPath & "\scripts\CarDealership\Customization\chrome_color.cfg"
+    Public PearlescentColor As String = System.Windows.Forms.Application.StartupPath & "\scripts\CarDealership\Customization\pearlescent_color.cfg"
 
     Public Shared _menuPool As MenuPool
 
@@ -699,8 +699,8 @@ Public Class GA
         ConfirmMenu.AddItem(ItemCustomize)
         ' The text of this item must equal GetLangEntry("BTN_TEST_DRIVE") for ItemSelectHandler to
         ' start a test drive.
-        ConfirmMenu.AddItem((New UIMenuItem(GetLangEntry("BTN_TEST_DRIVE"))))
-        ConfirmMenu.AddItem((New UIMenuItem(GetLangEntry("BTN_CONFIRM"))))
+        ConfirmMenu.AddItem(New UIMenuItem(GetLangEntry("BTN_TEST_DRIVE")))
+        ConfirmMenu.AddItem(New UIMenuItem(GetLangEntry("BTN_CONFIRM")))
 
         '// Refresh Menu
         ConfirmMenu.RefreshIndex()

@@ -604,8 +604,7 @@ Public Class LRS
 
             ' The preview is deleted only while a vehicle is selected. After a purchase
             ' SelectedVehicle is Nothing, so the car the player bought is left alone.
-            If Dealer.SelectedVehicle Is Nothing Then
-            Else
+            If Dealer.SelectedVehicle IsNot Nothing Then
                 Dealer.SelectedVehicle = Nothing
                 Dealer.VehiclePreview.Delete()
             End If
@@ -622,7 +621,6 @@ Public Class LRS
             MainMenu.RefreshIndex()
         Catch e As Exception
             logger.Log(e.Message & " " & e.StackTrace)
-            Exit Sub
         End Try
     End Sub
 
@@ -869,11 +867,10 @@ Public Class LRS
                     Native.Function.Call(Hash.PLAY_SOUND_FRONTEND, -1, "PROPERTY_PURCHASE", "HUD_AWARDS", False)
                     BigMessageThread.MessageInstance.ShowWeaponPurchasedMessage("~y~" & GetLangEntry("VEHICLE_PURCHASED"), "~w~" & Dealer.SelectedVehicle, 0, 5000)
                     ' Clearing SelectedVehicle also stops MenuCloseHandler from deleting the
-                    ' preview slot. Assigning Nothing to the Boolean ShowVehicleName sets it to
-                    ' False.
+                    ' preview slot.
                     Dealer.SelectedVehicle = Nothing
                     Dealer.VehicleName = Nothing
-                    Dealer.ShowVehicleName = Nothing
+                    Dealer.ShowVehicleName = False
                     Dealer.TaskScriptStatus = -1
 
                 Else
@@ -1219,7 +1216,6 @@ Public Class LRS
             Dealer.Blip.Remove()
         Catch e As Exception
             logger.Log(e.Message & e.StackTrace)
-            Exit Sub
         End Try
     End Sub
 End Class

@@ -207,7 +207,6 @@ Public Class PDM
                 If .Text.Contains("NULL") Then
                     .Text = Game.GetGXTEntry(CFGFile.Entry(Index)("gxt"))
                     .SubString2 = Game.GetGXTEntry(CFGFile.Entry(Index)("gxt"))
-                Else
                 End If
             End With
         Next
@@ -851,8 +850,7 @@ Public Class PDM
                 ' Input is capped at 9 characters and starts from the current plate. An empty
                 ' result leaves the plate as it was.
                 Dim PlateText As String = Game.GetUserInput(Dealer.VehiclePreview.NumberPlate, 9)
-                If PlateText = "" Then
-                Else
+                If PlateText <> "" Then
                     Dealer.VehiclePreview.NumberPlate = PlateText
                     ' After the keyboard closes, the view is set again to match ChangeCamera: 0
                     ' leaves the gameplay camera, 1 rebuilds the shop camera with its hand shake.
@@ -888,7 +886,6 @@ Public Class PDM
                 ' The door marker is drawn only within 100 units of the door.
                 If Dealer.ShopDoorDist < 100 Then
                     World.DrawMarker(MarkerType.VerticalCylinder, Dealer.ShopDoorVector, Vector3.Zero, Vector3.Zero, New Vector3(2, 2, 1), Color.Red)
-                Else
                 End If
             End If
         Catch ex As Exception
@@ -951,7 +948,6 @@ Public Class PDM
                 Dealer.ShowVehicleName = True
             ElseIf Dealer.TestDrive = 2 AndAlso GamePlayerChar.IsInVehicle Then
                 Dealer.TestDrive += 1
-            Else
             End If
         Catch ex As Exception
             logger.Log("Error Show Help " & ex.Message & " " & ex.StackTrace)
